@@ -29,7 +29,7 @@ Public Class Form1
                 New System.Net.Security.RemoteCertificateValidationCallback(AddressOf OnRemoteCertificateValidationCallback)
             'HttpWebRequest を作成
             Dim request As HttpWebRequest = Nothing
-            request = DirectCast(WebRequest.Create("https://auth-server.example/BaseWeb/rs/auth"), HttpWebRequest)
+            request = DirectCast(WebRequest.Create(PB_ServerURL), HttpWebRequest)
             'HttpWebRequest.Proxy を取得
             request.Proxy = WebRequest.GetSystemWebProxy
 
@@ -199,7 +199,7 @@ Public Class Form1
                 New System.Net.Security.RemoteCertificateValidationCallback(AddressOf OnRemoteCertificateValidationCallback)
             'HttpWebRequest を作成
             Dim request As HttpWebRequest = Nothing
-            request = DirectCast(WebRequest.Create("https://auth-server.example/BaseWeb/rs/auth"), HttpWebRequest)
+            request = DirectCast(WebRequest.Create(PB_ServerURL), HttpWebRequest)
             'HttpWebRequest.Proxy を取得
             request.Proxy = WebRequest.GetSystemWebProxy
 
@@ -444,7 +444,7 @@ Public Class Form1
                 New System.Net.Security.RemoteCertificateValidationCallback(AddressOf OnRemoteCertificateValidationCallback)
             'HttpWebRequest を作成
             Dim request As HttpWebRequest = Nothing
-            request = DirectCast(WebRequest.Create("https://auth-server.example/BaseWeb/rs/auth"), HttpWebRequest)
+            request = DirectCast(WebRequest.Create(PB_ServerURL), HttpWebRequest)
             'HttpWebRequest.Proxy を取得
             request.Proxy = WebRequest.GetSystemWebProxy
 
@@ -500,7 +500,7 @@ Public Class Form1
                 New System.Net.Security.RemoteCertificateValidationCallback(AddressOf OnRemoteCertificateValidationCallback)
             'HttpWebRequest を作成
             Dim request As HttpWebRequest = Nothing
-            request = DirectCast(WebRequest.Create("https://auth-server.example/BaseWeb/rs/auth"), HttpWebRequest)
+            request = DirectCast(WebRequest.Create(PB_ServerURL), HttpWebRequest)
             'HttpWebRequest.Proxy を取得
             request.Proxy = WebRequest.GetSystemWebProxy
 
