@@ -118,7 +118,7 @@ Public Class JobTests
         RunMain()
         Assert.Equal(0, windows)
         Dim delete As String = Assert.Single(Requests())
-        Assert.StartsWith("DELETE /BaseWeb/rs/auth x-client-login-id=C001 x-login-id=taro%28" & CPLicence.Module1.PB_DeviceID & "%29 x-user-pass=tok%2B1 ", delete)
+        Assert.StartsWith("DELETE /BaseWeb/rs/auth HTTP/1.1 x-client-login-id=C001 x-login-id=taro%28" & CPLicence.Module1.PB_DeviceID & "%29 x-user-pass=tok%2B1 ", delete)
         Assert.Contains(" x-access-type=2 ", delete)
         Assert.Contains("アプリケーション認証（ユーザー認証）エラー", Assert.Single(messages))
         Assert.Equal(iniLines, IO.File.ReadAllLines(iniPath))
@@ -132,8 +132,8 @@ Public Class JobTests
         Assert.Empty(messages)
         Dim sent As String() = Requests()
         Assert.Equal(2, sent.Length)
-        Assert.StartsWith("DELETE /BaseWeb/rs/auth x-client-login-id=C001 ", sent(0))
-        Assert.StartsWith("POST /BaseWeb/rs/auth x-client-login-id=12345 x-login-id=taro%28" & CPLicence.Module1.PB_DeviceID & "%29 x-user-pass=9c1cc870e3442c4b25791656eded5ef5b9f6555a ", sent(1))
+        Assert.StartsWith("DELETE /BaseWeb/rs/auth HTTP/1.1 x-client-login-id=C001 ", sent(0))
+        Assert.StartsWith("POST /BaseWeb/rs/auth HTTP/1.1 x-client-login-id=12345 x-login-id=taro%28" & CPLicence.Module1.PB_DeviceID & "%29 x-user-pass=9c1cc870e3442c4b25791656eded5ef5b9f6555a ", sent(1))
         Assert.Equal(iniLines, IO.File.ReadAllLines(iniPath))
     End Sub
 End Class

@@ -3,7 +3,7 @@
 ' このマシンで待ち受ける小さな HTTP サーバー (既定 http://localhost:8080/BaseWeb/rs/、
 ' コマンドラインで別のプレフィックスを指定できる)。ライセンスサーバーの代わりなので常に拒否する:
 ' POST にも DELETE にも HTTP 401 {"result_status":"4","code":"ESF0004"} を返す。
-' 要求ごとにメソッドと送られてきたヘッダーを 1 行表示する。
+' 要求ごとに要求行と送られてきたヘッダー (x-*、Authorization) を 1 行表示する。
 '*****************************************************
 Public Module LicenceServer
 
@@ -21,14 +21,14 @@ Public Module LicenceServer
         Dim prefix As New Uri(sPrefix)
         Dim listener As New Sockets.TcpListener(IPAddress.Loopback, prefix.Port)
         listener.Start()
-        Dim worker As New Threading.Thread(Sub() Serve(listener, prefix.AbsolutePath, log))
+        Dim worker As New Threading.Thread(Sub() Serve(listener, log))
         worker.IsBackground = True
         worker.Start()
         Return listener
     End Function
 
     '本文のない POST (Content-Length なし) も受けるため、HTTP/1.1 の要求行とヘッダーを自分で読む
-    Private Sub Serve(ByVal listener As Sockets.TcpListener, ByVal sPath As String, ByVal log As IO.TextWriter)
+    Private Sub Serve(ByVal listener As Sockets.TcpListener, ByVal log As IO.TextWriter)
         Do
             Dim client As Sockets.TcpClient
             Try
@@ -39,8 +39,7 @@ Public Module LicenceServer
             Using client
                 Dim stream As Sockets.NetworkStream = client.GetStream()
                 Dim reader As New IO.StreamReader(stream, Text.Encoding.UTF8)
-                Dim sRequest() As String = (If(reader.ReadLine(), "") & "  ").Split(" "c)
-                Dim sLine As New Text.StringBuilder(sRequest(0) & " " & sRequest(1))
+                Dim sLine As New Text.StringBuilder(If(reader.ReadLine(), ""))
                 Dim sHeader As String = reader.ReadLine()
                 Do While Not String.IsNullOrEmpty(sHeader)
                     Dim sKey As String = sHeader.Split(":"c)(0).Trim()
@@ -53,9 +52,8 @@ Public Module LicenceServer
                     log.WriteLine(sLine.ToString())
                     log.Flush()
                 End SyncLock
-                Dim sStatus As String = If(sRequest(1).StartsWith(sPath), "401 Unauthorized", "404 Not Found")
-                Dim body As Byte() = Text.Encoding.UTF8.GetBytes(If(sStatus.StartsWith("401"), RefusalBody, ""))
-                Dim head As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.1 " & sStatus & vbCrLf & "Content-Type: application/json" & vbCrLf & "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
+                Dim body As Byte() = Text.Encoding.UTF8.GetBytes(RefusalBody)
+                Dim head As Byte() = Text.Encoding.ASCII.GetBytes("HTTP/1.1 401 Unauthorized" & vbCrLf & "Content-Type: application/json" & vbCrLf & "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
                 stream.Write(head, 0, head.Length)
                 stream.Write(body, 0, body.Length)
             End Using
