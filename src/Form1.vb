@@ -167,6 +167,7 @@ Public Class Form1
                 End Select
             Else
                 'HTTP プロトコルエラー以外は例外をスロー
+                Call Run_Enabled(0)
                 Throw ex
             End If
         End Try
@@ -550,8 +551,18 @@ Public Class Form1
             PB_CorpID = RpStrGet(value, "client_login_id")
             PB_contract_start = RpStrGet(value, "contract_start")
             PB_contract_end = RpStrGet(value, "contract_end")
+            '認証結果のチェック
+            If ad_state = 200 And PB_result_status = "0" Then
+                Text4.Text = PB_access_token
+                Call WriteIniFile(0)
+            Else
+                Call WriteIniFile(1)
+                MsgBox("認証エラーが発生しました(HTTPｽﾃｰﾀｽ: " & ad_state & " 処理結果ｽﾃｰﾀｽ: " & PB_result_status & " ｴﾗｰｺｰﾄﾞ: " & PB_code & ")", MsgBoxStyle.Exclamation)
+            End If
 
         Catch ex As WebException
+            Call WriteIniFile(1)
+            MsgBox("認証エラーが発生しました(" & ex.Message & ")", MsgBoxStyle.Exclamation)
         End Try
 
         Call Run_Enabled(0)

@@ -125,15 +125,16 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Renew_DeletesThenPostsTheStoredLoginWithoutAWindow()
+    Public Sub Renew_DeletesThenPostsTheStoredLoginWithoutAWindow_AndReportsTheRefusal()
         WriteIni("2")
         RunMain()
         Assert.Equal(0, windows)
-        Assert.Empty(messages)
+        Assert.Contains("認証エラーが発生しました(", Assert.Single(messages))
+        Assert.Contains("(401)", messages(0))
         Dim sent As String() = Requests()
         Assert.Equal(2, sent.Length)
         Assert.StartsWith("DELETE /BaseWeb/rs/auth HTTP/1.1 x-client-login-id=C001 ", sent(0))
         Assert.StartsWith("POST /BaseWeb/rs/auth HTTP/1.1 x-client-login-id=12345 x-login-id=taro%28" & CPLicence.Module1.PB_DeviceID & "%29 x-user-pass=9c1cc870e3442c4b25791656eded5ef5b9f6555a ", sent(1))
-        Assert.Equal(iniLines, IO.File.ReadAllLines(iniPath))
+        Assert.Equal(iniLines.Concat({"RTN=NG"}), IO.File.ReadAllLines(iniPath))
     End Sub
 End Class
