@@ -40,7 +40,7 @@ Public Class Form1
             'コンテンツタイプ
             request.ContentType = "application/json"
             'タイムアウト値
-            request.Timeout = "30000"
+            request.Timeout = 30000
             'HTTPヘッダー追加
             request.Headers.Add("x-client-login-id", PB_CorpID)
             request.Headers.Add("x-login-id", Uri.EscapeDataString(PB_UserName & "(" & PB_DeviceID & ")"))
@@ -211,7 +211,7 @@ Public Class Form1
             'コンテンツタイプ
             request.ContentType = "application/json"
             'タイムアウト値
-            request.Timeout = "30000"
+            request.Timeout = 30000
             'HTTPヘッダー追加
             '契約番号
             request.Headers.Add("x-client-login-id", Text1.Text)
@@ -457,7 +457,7 @@ Public Class Form1
             'コンテンツタイプ
             request.ContentType = "application/json"
             'タイムアウト値
-            request.Timeout = "30000"
+            request.Timeout = 30000
             'HTTPヘッダー追加
             request.Headers.Add("x-client-login-id", PB_CorpID)
             request.Headers.Add("x-login-id", Uri.EscapeDataString(PB_UserName & "(" & PB_DeviceID & ")"))
@@ -512,7 +512,7 @@ Public Class Form1
             'コンテンツタイプ
             request.ContentType = "application/json"
             'タイムアウト値
-            request.Timeout = "30000"
+            request.Timeout = 30000
             'HTTPヘッダー追加
             '契約番号
             request.Headers.Add("x-client-login-id", Text1.Text)
