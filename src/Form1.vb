@@ -403,23 +403,23 @@ Public Class Form1
                 Text1.BackColor = Color.LightGray
                 Text2.BackColor = Color.LightGray
                 Text3.BackColor = Color.LightGray
-                Text1.Enabled = 0
-                Text2.Enabled = 0
-                Text3.Enabled = 0
-                Text4.Enabled = 0
-                Command1.Enabled = 0
-                Command2.Enabled = 0
-                Command3.Enabled = 0
+                Text1.Enabled = False
+                Text2.Enabled = False
+                Text3.Enabled = False
+                Text4.Enabled = False
+                Command1.Enabled = False
+                Command2.Enabled = False
+                Command3.Enabled = False
                 PB_FrmCloseFlg = 1
                 Application.DoEvents()
             Case Else
-                Text1.Enabled = 1
-                Text2.Enabled = 1
-                Text3.Enabled = 1
-                Text4.Enabled = 1
-                Command1.Enabled = 1
-                Command2.Enabled = 1
-                Command3.Enabled = 1
+                Text1.Enabled = True
+                Text2.Enabled = True
+                Text3.Enabled = True
+                Text4.Enabled = True
+                Command1.Enabled = True
+                Command2.Enabled = True
+                Command3.Enabled = True
                 Text1.BackColor = Color.White
                 Text2.BackColor = Color.White
                 Text3.BackColor = Color.White
