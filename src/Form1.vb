@@ -256,13 +256,13 @@ Public Class Form1
                 Case 401
                     Select Case PB_code
                         Case "ESF0004"
-                            PB_contract_start = GetIniString("前回情報", "contract_start", PB_AppPath & "\CPLicence.ini")
+                            PB_contract_start = GetIniString(PB_SECTION2, "contract_start", PB_AppPath & "\" & Gc_sIniFileName)
                             If Len(PB_contract_start) = 8 Then
                                 PB_contract_start = Mid$(PB_contract_start, 1, 4) & "/" & Mid$(PB_contract_start, 5, 2) & "/" & Mid$(PB_contract_start, 7, 2)
                             Else
                                 PB_contract_start = "----/--/--"
                             End If
-                            PB_contract_end = GetIniString("前回情報", "contract_end", PB_AppPath & "\CPLicence.ini")
+                            PB_contract_end = GetIniString(PB_SECTION2, "contract_end", PB_AppPath & "\" & Gc_sIniFileName)
                             If Len(PB_contract_end) = 8 Then
                                 PB_contract_end = Mid$(PB_contract_end, 1, 4) & "/" & Mid$(PB_contract_end, 5, 2) & "/" & Mid$(PB_contract_end, 7, 2)
                             Else
@@ -331,13 +331,13 @@ Public Class Form1
                     Case 401
                         Select Case PB_code
                             Case "ESF0004"
-                                PB_contract_start = GetIniString("前回情報", "contract_start", PB_AppPath & "\CPLicence.ini")
+                                PB_contract_start = GetIniString(PB_SECTION2, "contract_start", PB_AppPath & "\" & Gc_sIniFileName)
                                 If Len(PB_contract_start) = 8 Then
                                     PB_contract_start = Mid$(PB_contract_start, 1, 4) & "/" & Mid$(PB_contract_start, 5, 2) & "/" & Mid$(PB_contract_start, 7, 2)
                                 Else
                                     PB_contract_start = "----/--/--"
                                 End If
-                                PB_contract_end = GetIniString("前回情報", "contract_end", PB_AppPath & "\CPLicence.ini")
+                                PB_contract_end = GetIniString(PB_SECTION2, "contract_end", PB_AppPath & "\" & Gc_sIniFileName)
                                 If Len(PB_contract_end) = 8 Then
                                     PB_contract_end = Mid$(PB_contract_end, 1, 4) & "/" & Mid$(PB_contract_end, 5, 2) & "/" & Mid$(PB_contract_end, 7, 2)
                                 Else

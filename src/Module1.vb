@@ -196,16 +196,16 @@ Module Module1
 
         If Sw = 0 Then
             '前回情報
-            WriteValueString("前回情報", "KeiyakuNo", PB_client_login_id, sFileName)
-            WriteValueString("前回情報", "UserName", PB_UserName, sFileName)
-            WriteValueString("前回情報", "Password", PB_Password, sFileName)
-            WriteValueString("前回情報", "UserTalken", PB_access_token, sFileName)
-            WriteValueString("前回情報", "CorpID", PB_CorpID, sFileName)
-            WriteValueString("前回情報", "contract_start", PB_contract_start, sFileName)
-            WriteValueString("前回情報", "contract_end", PB_contract_end, sFileName)
-            WriteValueString("前回情報", "RTN", "OK", sFileName)
+            WriteValueString(PB_SECTION2, "KeiyakuNo", PB_client_login_id, sFileName)
+            WriteValueString(PB_SECTION2, "UserName", PB_UserName, sFileName)
+            WriteValueString(PB_SECTION2, "Password", PB_Password, sFileName)
+            WriteValueString(PB_SECTION2, "UserTalken", PB_access_token, sFileName)
+            WriteValueString(PB_SECTION2, "CorpID", PB_CorpID, sFileName)
+            WriteValueString(PB_SECTION2, "contract_start", PB_contract_start, sFileName)
+            WriteValueString(PB_SECTION2, "contract_end", PB_contract_end, sFileName)
+            WriteValueString(PB_SECTION2, "RTN", "OK", sFileName)
         Else
-            WriteValueString("前回情報", "RTN", "NG", sFileName)
+            WriteValueString(PB_SECTION2, "RTN", "NG", sFileName)
         End If
         WriteIniFile = RTN
 
