@@ -118,8 +118,8 @@ Public Class Form1
                 ' 受信したステータスコード
                 Dim statuscode As Integer = CType(response1.StatusCode, Integer)
                 '応答データを読み込むためのStreamReaderを作成
-                Dim stReader1 As System.IO.Stream = response1.GetResponseStream()
-                Dim sr1 As New IO.StreamReader(stReader1)
+                Dim responseStream1 As System.IO.Stream = response1.GetResponseStream()
+                Dim sr1 As New IO.StreamReader(responseStream1)
                 Dim value As String = sr1.ReadToEnd()
                 sr1.Close()
                 response1.Close()
@@ -309,8 +309,8 @@ Public Class Form1
                 ' 受信したステータスコード
                 Dim statuscode As Integer = CType(response1.StatusCode, Integer)
                 '応答データを読み込むためのStreamReaderを作成
-                Dim stReader1 As System.IO.Stream = response1.GetResponseStream()
-                Dim sr1 As New IO.StreamReader(stReader1)
+                Dim responseStream1 As System.IO.Stream = response1.GetResponseStream()
+                Dim sr1 As New IO.StreamReader(responseStream1)
                 Dim value As String = sr1.ReadToEnd()
                 sr1.Close()
                 response1.Close()
