@@ -480,7 +480,7 @@ Public Class Form1
             '受信したレスポンスデータを読み込むためのStreamReaderを作成
             Dim sr As New IO.StreamReader(responseStream)
             'レスポンスデータをすべて読み込む
-            Dim data As String = sr.ReadToEnd()
+            sr.ReadToEnd()
             'リソースを開放する
             sr.Close()
 

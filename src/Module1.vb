@@ -220,7 +220,6 @@ Module Module1
     '*****************************************************
     Function GetIniString(ByVal garSection As String, ByVal garKey As String, ByVal garFileName As String) As String
 
-        Dim lrc As Long
         Dim outBuf As System.Text.StringBuilder
         Dim lpDefault As String
 
@@ -229,7 +228,7 @@ Module Module1
 
         '値を取得する
         lpDefault = "not found"
-        lrc = GetPrivateProfileString(garSection, garKey, lpDefault, outBuf, 255, garFileName)
+        GetPrivateProfileString(garSection, garKey, lpDefault, outBuf, 255, garFileName)
 
         '戻り値はStringBuilderに格納されている
         GetIniString = outBuf.ToString
@@ -258,11 +257,7 @@ Module Module1
     '*****************************************************
     Function GetIniInt(ByVal garSection As String, ByVal garKey As String, ByVal garFileName As String) As String
 
-        Dim lrc As String
-
-        lrc = CStr(GetPrivateProfileInt(garSection, garKey, 0, garFileName))
-
-        GetIniInt = lrc
+        GetIniInt = CStr(GetPrivateProfileInt(garSection, garKey, 0, garFileName))
 
     End Function
 
