@@ -437,7 +437,7 @@ Public Class Form1
         '認証継続
         '【認証】
         '　※認証削除
-        Dim ad_state As Integer
+        Dim statuscode As Integer
         Try
             '■ リクエスト作成
             'サーバ証明書の検証方法を設定する
@@ -473,7 +473,7 @@ Public Class Form1
             Dim response As HttpWebResponse = DirectCast(request.GetResponse, HttpWebResponse)
 
             ' 受信したステータスコード
-            ad_state = CType(response.StatusCode, Integer)
+            statuscode = CType(response.StatusCode, Integer)
 
             '受信したレスポンスデータを読み込む為のStreamを取得
             Dim responseStream As IO.Stream = response.GetResponseStream()
@@ -529,7 +529,7 @@ Public Class Form1
             'HttpWebResponse を取得
             Dim response As HttpWebResponse = DirectCast(request.GetResponse, HttpWebResponse)
             ' 受信したステータスコード
-            ad_state = CType(response.StatusCode, Integer)
+            statuscode = CType(response.StatusCode, Integer)
             '受信したレスポンスデータを読み込む為のStreamを取得
             Dim responseStream As IO.Stream = response.GetResponseStream()
             '受信したレスポンスデータを読み込むためのStreamReaderを作成
@@ -552,12 +552,12 @@ Public Class Form1
             PB_contract_start = RpStrGet(value, "contract_start")
             PB_contract_end = RpStrGet(value, "contract_end")
             '認証結果のチェック
-            If ad_state = 200 And PB_result_status = "0" Then
+            If statuscode = 200 And PB_result_status = "0" Then
                 Text4.Text = PB_access_token
                 Call WriteIniFile(0)
             Else
                 Call WriteIniFile(1)
-                MsgBox("認証エラーが発生しました(HTTPｽﾃｰﾀｽ: " & ad_state & " 処理結果ｽﾃｰﾀｽ: " & PB_result_status & " ｴﾗｰｺｰﾄﾞ: " & PB_code & ")", MsgBoxStyle.Exclamation)
+                MsgBox("認証エラーが発生しました(HTTPｽﾃｰﾀｽ: " & statuscode & " 処理結果ｽﾃｰﾀｽ: " & PB_result_status & " ｴﾗｰｺｰﾄﾞ: " & PB_code & ")", MsgBoxStyle.Exclamation)
             End If
 
         Catch ex As WebException
